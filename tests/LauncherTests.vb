@@ -72,15 +72,18 @@ Public Class LauncherTests
         End Using
     End Function
 
-    Private Function MessageShown() As Boolean
+    ' Starts StartApp without vs.exe and waits until its message box shows.
+    Private Function StartWithoutVs() As Process
+        File.Delete(Path.Combine(dir, "vs.exe"))
+        Dim app As Process = Start()
         For i As Integer = 1 To 100
             Dim info As New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True}
             Using xwininfo As Process = Process.Start(info)
-                If xwininfo.StandardOutput.ReadToEnd().Contains("""提示""") Then Return True
+                If xwininfo.StandardOutput.ReadToEnd().Contains("""提示""") Then Return app
             End Using
             Thread.Sleep(200)
         Next
-        Return False
+        Throw New Xunit.Sdk.XunitException("StartApp showed no message")
     End Function
 
     Private Sub WriteUpdate(ByVal ini As String)
@@ -96,18 +99,14 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub WithoutVsShowsItsMessageAndStartsNothing()
-        File.Delete(Path.Combine(dir, "vs.exe"))
-        Dim app As Process = Start()
-        Assert.True(MessageShown())
+        Dim app As Process = StartWithoutVs()
         Assert.False(app.HasExited)
         Assert.False(File.Exists(Path.Combine(dir, "vs.log")))
     End Sub
 
     <Fact>
     Public Sub SecondInstanceEndsAtOnce()
-        File.Delete(Path.Combine(dir, "vs.exe"))
-        Dim first As Process = Start()
-        Assert.True(MessageShown())
+        Dim first As Process = StartWithoutVs()
         Assert.True(Start().WaitForExit(10000))
         Assert.False(first.HasExited)
     End Sub
