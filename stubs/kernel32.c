@@ -89,11 +89,6 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
     char *list = malloc(text ? strlen(text) + 1 : 1);
     const char *result = def ? def : "";
     int in_section = 0, n = 0, len;
-    if (size <= 0) {
-        free(list);
-        free(text);
-        return 0;
-    }
     while (text && (line = next_line(&p))) {
         if ((name = section_name(line))) {
             in_section = section && !strcasecmp(name, section);
