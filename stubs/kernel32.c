@@ -85,25 +85,27 @@ static char *entry_key(char *line, char **value)
 int GetPrivateProfileString(const char *section, const char *key, const char *def,
                             char *buf, int size, const char *file)
 {
-    char *text = read_ini(file), *p = text, *line, *name, *key_found, *value;
+    char *text = read_ini(file), *p = text, *line, *name, *key_found, *value, *listed;
     char *list = malloc(text ? strlen(text) + 1 : 1);
     const char *result = def ? def : "";
     int in_section = 0, n = 0, len;
     while (text && (line = next_line(&p))) {
+        listed = NULL;
         if ((name = section_name(line))) {
             in_section = section && !strcasecmp(name, section);
-            if (!section) {
-                strcpy(list + n, name);
-                n += strlen(name) + 1;
-            }
+            if (!section)
+                listed = name;
         } else if (in_section && (key_found = entry_key(line, &value))) {
-            if (!key) {
-                strcpy(list + n, key_found);
-                n += strlen(key_found) + 1;
-            } else if (!strcasecmp(key_found, key)) {
+            if (!key)
+                listed = key_found;
+            else if (!strcasecmp(key_found, key)) {
                 result = value;
                 break;
             }
+        }
+        if (listed) {
+            strcpy(list + n, listed);
+            n += strlen(listed) + 1;
         }
     }
     if (section && key) {
