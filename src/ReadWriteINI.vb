@@ -99,8 +99,8 @@ Public Class ReadWriteINI
             ' A cut-off list returns size - 2, so any shorter result is complete.
             If (resultLength < bufferSize - 2) Then
                 ' Dropping the last character removes the trailing separator, so "a\0b\0" splits
-                ' into {"a", "b"}. Bytes above 127 come back as '?' under ASCII.
-                Dim sBuf As String = (System.Text.Encoding.ASCII.GetString(result, 0, resultLength - (If(resultLength > 0, 1, 0))))
+                ' into {"a", "b"}. The names are in the system's ANSI code page, as strings are passed.
+                Dim sBuf As String = (System.Text.Encoding.Default.GetString(result, 0, resultLength - (If(resultLength > 0, 1, 0))))
                 If sBuf = "" Then
                     Return New String() {}
                 Else
@@ -120,7 +120,7 @@ Public Class ReadWriteINI
             ' same null-separated form.
             Dim resultLength As Integer = GetPrivateProfileString(0, "", "", result, bufferSize, Me.File)
             If (resultLength < (bufferSize - 2)) Then
-                Dim sBuf As String = (System.Text.Encoding.ASCII.GetString(result, 0, resultLength - (If(resultLength > 0, 1, 0))))
+                Dim sBuf As String = (System.Text.Encoding.Default.GetString(result, 0, resultLength - (If(resultLength > 0, 1, 0))))
                 If sBuf = "" Then
                     Return New String() {}
                 Else

@@ -6,6 +6,8 @@ Public Class mainForm
     Protected cv As ChangeValue
     Protected rw As ReadWriteINI
     Dim md5 As String = ""
+    ' Holds the update timer, so it is not collected before it fires.
+    Dim t As System.Threading.Timer
     Private Declare Function SetForegroundWindow Lib "user32.dll" (ByVal hwnd As Integer) As Integer
 
     Private Sub mainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -25,7 +27,7 @@ Public Class mainForm
                 pb.Maximum = v.Length
                 ' Fires once after one second (period -1 disables repeats) on a thread-pool
                 ' thread, so run must reach the form through Invoke.
-                Dim t As New System.Threading.Timer(AddressOf run, v, 1000, -1)
+                t = New System.Threading.Timer(AddressOf run, v, 1000, -1)
                 SetForegroundWindow(Me.Handle)
             Else
                 Close()
@@ -69,6 +71,7 @@ Public Class mainForm
                 pb.Value += 1
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, vbInformation, "提示")
         Finally
             ' Shutdown follows the main form, so closing it ends the launcher; this runs even if
             ' starting vs.exe fails.

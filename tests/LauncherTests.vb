@@ -43,6 +43,8 @@ Public Class LauncherTests
     Private Function Start() As Process
         Dim info As New ProcessStartInfo("mono", "StartApp.exe") With {.WorkingDirectory = dir, .UseShellExecute = False}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' Under Mono the locale gives the ANSI code page; UTF-8 holds the Chinese names.
+        info.EnvironmentVariables("LC_ALL") = "C.UTF-8"
         For attempt As Integer = 1 To 3
             Dim p As Process = Process.Start(info)
             started.Add(p)
@@ -115,12 +117,15 @@ Public Class LauncherTests
     Public Sub PendingUpdateIsAppliedAndTheNewVsStarted()
         Directory.CreateDirectory(Path.Combine(dir, "data"))
         File.WriteAllText(Path.Combine(dir, "data", "a.txt"), "old")
-        WriteUpdate("[a.txt]" & vbCrLf & "path=data\a.txt" & vbCrLf & "[vs.exe]" & vbCrLf & "path=vs.exe" & vbCrLf)
+        WriteUpdate("[a.txt]" & vbCrLf & "path=data\a.txt" & vbCrLf & "[vs.exe]" & vbCrLf & "path=vs.exe" & vbCrLf &
+                    "[数据.txt]" & vbCrLf & "path=data\数据.txt" & vbCrLf)
+        File.WriteAllText(Path.Combine(dir, "temp", "数据.txt"), "新")
         Dim newVs As Byte() = File.ReadAllBytes(Path.Combine(dir, "vs.exe")).Concat(New Byte() {0, 1}).ToArray()
         File.WriteAllBytes(Path.Combine(dir, "temp", "vs.exe"), newVs)
 
         Dim args As String = RunToVs()
         Assert.Equal("new", File.ReadAllText(Path.Combine(dir, "data", "a.txt")))
+        Assert.Equal("新", File.ReadAllText(Path.Combine(dir, "data", "数据.txt")))
         Assert.Equal(newVs, File.ReadAllBytes(Path.Combine(dir, "vs.exe")))
         Assert.False(Directory.Exists(Path.Combine(dir, "temp")))
         Assert.Equal(Md5Of(Path.Combine(dir, "vs.exe")), args)
