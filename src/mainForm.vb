@@ -25,9 +25,9 @@ Public Class mainForm
                 ' Each section name is a file name inside temp; one progress step per section.
                 Dim v() As String = rw.GetSectionNames()
                 pb.Maximum = v.Length
-                ' Fires once after one second (period -1 disables repeats) on a thread-pool
+                ' Fires once after one second (an infinite period disables repeats) on a thread-pool
                 ' thread, so run must reach the form through Invoke.
-                t = New System.Threading.Timer(AddressOf run, v, 1000, -1)
+                t = New System.Threading.Timer(AddressOf run, v, 1000, System.Threading.Timeout.Infinite)
                 SetForegroundWindow(Me.Handle)
             Else
                 Close()
