@@ -114,7 +114,7 @@ Public Class mainForm
         If array.Length = 0 Then
             Return False
         Else
-            Dim issue As Boolean = False
+            Dim valid As Boolean = False
             For Each v As String In array
                 Dim path As String = rw.GetValue(v, "path")
                 ' Every section needs a path inside the startup folder and an existing source file
@@ -131,10 +131,10 @@ Public Class mainForm
                 If Not My.Computer.FileSystem.FileExists(tp + "\" + v) Then
                     Return False
                 Else
-                    issue = True
+                    valid = True
                 End If
             Next
-            Return issue
+            Return valid
         End If
     End Function
 
